@@ -50,7 +50,7 @@ Public Class ContentInstallerTests
         Return ContentInstaller.ContentsToUninstall.Select(Function(item) item.Name).ToArray()
     End Function
 
-    Private Shared Sub SetInstallDir(key As String, name As String, value As String)
+    Private Shared Sub SetRegistryValue(key As String, name As String, value As String)
         Using created = Registry.LocalMachine.CreateSubKey(key)
             created.SetValue(name, value)
         End Using
@@ -117,18 +117,18 @@ Public Class ContentInstallerTests
     <Fact>
     Public Sub VisualStudio2012InstallDirPrefersTheFullIdeThenVBExpress()
         Assert.Null(ContentInstaller.VisualStudio2012InstallDir)
-        SetInstallDir("Software\Microsoft\VCSExpress\11.0", "InstallDir", "/vcs/")
+        SetRegistryValue("Software\Microsoft\VCSExpress\11.0", "InstallDir", "/vcs/")
         Assert.Equal("/vcs/", ContentInstaller.VisualStudio2012InstallDir)
-        SetInstallDir("Software\Microsoft\VBExpress\11.0", "InstallDir", "/vb/")
+        SetRegistryValue("Software\Microsoft\VBExpress\11.0", "InstallDir", "/vb/")
         Assert.Equal("/vb/", ContentInstaller.VisualStudio2012InstallDir)
-        SetInstallDir("SOFTWARE\Microsoft\VisualStudio\11.0", "InstallDir", "/vs/")
+        SetRegistryValue("SOFTWARE\Microsoft\VisualStudio\11.0", "InstallDir", "/vs/")
         Assert.Equal("/vs/", ContentInstaller.VisualStudio2012InstallDir)
     End Sub
 
     <Fact>
     Public Sub DotNet45SdkInstallDirReadsTheV80AFolder()
         Assert.Equal(String.Empty, ContentInstaller.DotNet45SdkInstallDir)
-        SetInstallDir("SOFTWARE\Microsoft\Microsoft SDKs\Windows\v8.0A", "InstallationFolder", "/sdk/")
+        SetRegistryValue("SOFTWARE\Microsoft\Microsoft SDKs\Windows\v8.0A", "InstallationFolder", "/sdk/")
         Assert.Equal("/sdk/", ContentInstaller.DotNet45SdkInstallDir)
     End Sub
 End Class
