@@ -40,8 +40,8 @@ Public Class ContentInstallerTests
         Dim xml As New Text.StringBuilder("<VSContentInstallerHistory>" & vbLf)
         For Each item In items
             xml.AppendFormat("  <ContentItem Type=""{0}"" TimeStamp=""{1}"" Name=""{2}"" Description=""{3}"">" & vbLf,
-                             item.Type, item.TimeStamp, item.Name, item.Description)
-            xml.AppendFormat("    <InstalledFilePath>{0}</InstalledFilePath>" & vbLf & "  </ContentItem>" & vbLf, item.InstalledPath)
+                             item.Type, item.TimeStamp, Security.SecurityElement.Escape(item.Name), Security.SecurityElement.Escape(item.Description))
+            xml.AppendFormat("    <InstalledFilePath>{0}</InstalledFilePath>" & vbLf & "  </ContentItem>" & vbLf, Security.SecurityElement.Escape(item.InstalledPath))
         Next
         File.WriteAllText(HistoryFile, xml.Append("</VSContentInstallerHistory>").ToString())
     End Sub
@@ -81,12 +81,15 @@ Public Class ContentInstallerTests
 
     <Fact>
     Public Sub UninstallDeletesTheSelectedItemAndRewritesTheHistory()
-        Dim first = Install("First"), second = Install("Second")
+        ' The kept item's name, and so its description and path, holds characters that XML escapes.
+        Dim first = Install("First"), second = Install("Salt & ""Pepper"" <Pack>")
         WriteHistory(first, second)
         ContentInstaller.UninstallContents(ContentInstaller.ContentsToUninstall.Where(Function(item) item.Name = "First"))
         Assert.False(File.Exists(first.InstalledPath))
         Assert.True(File.Exists(second.InstalledPath))
-        Assert.Equal({"Second"}, RecordedNames())
+        Assert.Equal({second.Name}, RecordedNames())
+        Assert.Equal(second.Description, ContentInstaller.ContentsToUninstall(0).Description)
+        Assert.Equal(second.InstalledPath, ContentInstaller.ContentsToUninstall(0).InstalledPath)
     End Sub
 
     <Fact>

@@ -58,13 +58,13 @@ Public NotInheritable Class ContentInstaller
         Try
             _visualStudio2012Path = My.Computer.Registry.GetValue( _
                 "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\VisualStudio\11.0", _
-                "InstallDir", "").ToString()
+                "InstallDir", "")?.ToString()
             _visualBasic2012Path = My.Computer.Registry.GetValue( _
                 "HKEY_LOCAL_MACHINE\Software\Microsoft\VBExpress\11.0", _
-                "InstallDir", "").ToString()
+                "InstallDir", "")?.ToString()
             _visualCSharp2012Path = My.Computer.Registry.GetValue( _
                 "HKEY_LOCAL_MACHINE\Software\Microsoft\VCSExpress\11.0", _
-                "InstallDir", "").ToString()
+                "InstallDir", "")?.ToString()
         Catch ex As Exception
         End Try
         If Not String.IsNullOrEmpty(_visualStudio2012Path) Then
@@ -132,8 +132,9 @@ Public NotInheritable Class ContentInstaller
         End If
         ' The existence check above can pass while the open here still fails, for example if the
         ' file is removed in between.
+        Dim reader As XmlTextReader = Nothing
         Try
-            Dim reader As XmlTextReader = New XmlTextReader(My.Computer.FileSystem.SpecialDirectories.MyDocuments + "\visual studio 2005\ContentInstallerHistory.xml")
+            reader = New XmlTextReader(My.Computer.FileSystem.SpecialDirectories.MyDocuments + "\visual studio 2005\ContentInstallerHistory.xml")
             ' With no resolver, DTDs and external entities named in the history file are not
             ' fetched.
             reader.XmlResolver = Nothing
@@ -186,6 +187,9 @@ Public NotInheritable Class ContentInstaller
                 "Probably no additional content items have been installed yet.")
         Catch ex As Exception
             Throw
+        Finally
+            ' Also closes the file when a malformed history makes Read throw.
+            If reader IsNot Nothing Then reader.Close()
         End Try
     End Function
     Private Sub New()
@@ -223,38 +227,45 @@ Public NotInheritable Class ContentInstaller
         Dim itemDescription As String = ""
         vsContentFileWriter.WriteLine("<VSContentInstallerHistory>")
         ' This read also sets contentHistoryFolder, which the swap below depends on.
-        For Each contentItemToUninstall As ContentToUninstall In ContentsToUninstall
-            Dim item As ContentToUninstall = contentItemToUninstall
-            ' Items are matched only by InstalledPath. If two selected items share the same path,
-            ' SingleOrDefault throws.
-            If contents.SingleOrDefault(Function(itemToInstall) itemToInstall.InstalledPath = item.InstalledPath) IsNot Nothing Then
-                Try
-                    ' File.Delete does not throw when the file is already gone, so a missing file
-                    ' still counts as uninstalled and drops out of the history.
-                    File.Delete(contentItemToUninstall.InstalledPath)
-                    ContentsToUninstall.Remove(contentItemToUninstall)
-                Catch ex As Exception
-                    'If for any reason we cannot delete the file raise an error.
-                    fDeletionError = True
-                    itemName = contentItemToUninstall.Name
-                    itemType = contentItemToUninstall.Type
-                    itemTimeStamp = contentItemToUninstall.TimeStamp
-                    itemDescription = contentItemToUninstall.Description
+        Try
+            For Each contentItemToUninstall As ContentToUninstall In GetInstalledContentsForUninstall()
+                Dim item As ContentToUninstall = contentItemToUninstall
+                ' Items are matched only by InstalledPath. If two selected items share the same path,
+                ' SingleOrDefault throws.
+                If contents.SingleOrDefault(Function(itemToInstall) itemToInstall.InstalledPath = item.InstalledPath) IsNot Nothing Then
+                    Try
+                        ' File.Delete does not throw when the file is already gone, so a missing file
+                        ' still counts as uninstalled and drops out of the history.
+                        File.Delete(contentItemToUninstall.InstalledPath)
+                        ContentsToUninstall.Remove(contentItemToUninstall)
+                    Catch ex As Exception
+                        'If for any reason we cannot delete the file raise an error.
+                        fDeletionError = True
+                        itemName = Security.SecurityElement.Escape(contentItemToUninstall.Name)
+                        itemType = Security.SecurityElement.Escape(contentItemToUninstall.Type)
+                        itemTimeStamp = Security.SecurityElement.Escape(contentItemToUninstall.TimeStamp)
+                        itemDescription = Security.SecurityElement.Escape(contentItemToUninstall.Description)
+                        vsContentFileWriter.WriteLine("  <ContentItem Type=""" & itemType & """ TimeStamp=""" & itemTimeStamp & """ Name=""" & itemName & """ Description=""" & itemDescription & """>")
+                        vsContentFileWriter.WriteLine("    <InstalledFilePath>" & Security.SecurityElement.Escape(contentItemToUninstall.InstalledPath) & "</InstalledFilePath>")
+                        vsContentFileWriter.WriteLine("  </ContentItem>")
+                        Continue For
+                    End Try
+                Else
+                    itemName = Security.SecurityElement.Escape(contentItemToUninstall.Name)
+                    itemType = Security.SecurityElement.Escape(contentItemToUninstall.Type)
+                    itemTimeStamp = Security.SecurityElement.Escape(contentItemToUninstall.TimeStamp)
+                    itemDescription = Security.SecurityElement.Escape(contentItemToUninstall.Description)
                     vsContentFileWriter.WriteLine("  <ContentItem Type=""" & itemType & """ TimeStamp=""" & itemTimeStamp & """ Name=""" & itemName & """ Description=""" & itemDescription & """>")
-                    vsContentFileWriter.WriteLine("    <InstalledFilePath>" & contentItemToUninstall.InstalledPath & "</InstalledFilePath>")
+                    vsContentFileWriter.WriteLine("    <InstalledFilePath>" & Security.SecurityElement.Escape(contentItemToUninstall.InstalledPath) & "</InstalledFilePath>")
                     vsContentFileWriter.WriteLine("  </ContentItem>")
-                    Continue For
-                End Try
-            Else
-                itemName = contentItemToUninstall.Name
-                itemType = contentItemToUninstall.Type
-                itemTimeStamp = contentItemToUninstall.TimeStamp
-                itemDescription = contentItemToUninstall.Description
-                vsContentFileWriter.WriteLine("  <ContentItem Type=""" & itemType & """ TimeStamp=""" & itemTimeStamp & """ Name=""" & itemName & """ Description=""" & itemDescription & """>")
-                vsContentFileWriter.WriteLine("    <InstalledFilePath>" & contentItemToUninstall.InstalledPath & "</InstalledFilePath>")
-                vsContentFileWriter.WriteLine("  </ContentItem>")
-            End If
-        Next
+                End If
+            Next
+        Catch ex As Exception
+            ' A failed read or match leaves no open writer or temporary file behind.
+            vsContentFileWriter.Close()
+            File.Delete(randomNewName)
+            Throw
+        End Try
         vsContentFileWriter.WriteLine("</VSContentInstallerHistory>")
 
         vsContentFileWriter.Close()
