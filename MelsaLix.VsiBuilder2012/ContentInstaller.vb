@@ -8,7 +8,7 @@ Imports System.Xml
 ''' </summary>
 Public NotInheritable Class ContentInstaller
 
-    Shared contentHistoryFolder As String
+    Shared contentHistoryFile As String
 
     Shared _contentVersion As String = String.Empty
     Shared _dotNet45Sdk As String = String.Empty
@@ -140,8 +140,8 @@ Public NotInheritable Class ContentInstaller
             reader.XmlResolver = Nothing
             ' UninstallContents uses this path to replace the file, so a read must happen before
             ' it is used there.
-            contentHistoryFolder = My.Computer.FileSystem.SpecialDirectories.MyDocuments + "\visual studio 2005\ContentInstallerHistory.xml"
-            Dim itemPath As ContentToUninstall = Nothing
+            contentHistoryFile = My.Computer.FileSystem.SpecialDirectories.MyDocuments + "\visual studio 2005\ContentInstallerHistory.xml"
+            Dim contentItem As ContentToUninstall = Nothing
             Dim ContentsList As New ObservableCollection(Of ContentToUninstall)()
             While reader.Read()
                 Select Case reader.NodeType
@@ -149,16 +149,16 @@ Public NotInheritable Class ContentInstaller
                         ' Any element with attributes starts a new item, so the root element,
                         ' which has none, creates nothing.
                         If reader.HasAttributes Then
-                            itemPath = New ContentToUninstall()
+                            contentItem = New ContentToUninstall()
                             While reader.MoveToNextAttribute()
                                 If "type" = LCase(reader.Name) Then
-                                    itemPath.Type = reader.Value
+                                    contentItem.Type = reader.Value
                                 ElseIf "name" = LCase(reader.Name) Then
-                                    itemPath.Name = reader.Value
+                                    contentItem.Name = reader.Value
                                 ElseIf "timestamp" = LCase(reader.Name) Then
-                                    itemPath.TimeStamp = reader.Value
+                                    contentItem.TimeStamp = reader.Value
                                 ElseIf "description" = LCase(reader.Name) Then
-                                    itemPath.Description = reader.Value
+                                    contentItem.Description = reader.Value
                                 End If
                             End While
                         End If
@@ -166,9 +166,9 @@ Public NotInheritable Class ContentInstaller
                     ' The text of the element that follows sets InstalledPath and commits the
                     ' current item. Text that appears before any attributed element is ignored.
                     Case XmlNodeType.Text
-                        If itemPath IsNot Nothing Then
-                            itemPath.InstalledPath = reader.Value
-                            ContentsList.Add(itemPath)
+                        If contentItem IsNot Nothing Then
+                            contentItem.InstalledPath = reader.Value
+                            ContentsList.Add(contentItem)
                         End If
                         Exit Select
                     Case XmlNodeType.EndElement
@@ -226,13 +226,12 @@ Public NotInheritable Class ContentInstaller
         Dim itemName As String = ""
         Dim itemDescription As String = ""
         vsContentFileWriter.WriteLine("<VSContentInstallerHistory>")
-        ' This read also sets contentHistoryFolder, which the swap below depends on.
+        ' This read also sets contentHistoryFile, which the swap below depends on.
         Try
             For Each contentItemToUninstall As ContentToUninstall In GetInstalledContentsForUninstall()
-                Dim item As ContentToUninstall = contentItemToUninstall
                 ' Items are matched only by InstalledPath. If two selected items share the same path,
                 ' SingleOrDefault throws.
-                If contents.SingleOrDefault(Function(itemToInstall) itemToInstall.InstalledPath = item.InstalledPath) IsNot Nothing Then
+                If contents.SingleOrDefault(Function(selectedItem) selectedItem.InstalledPath = contentItemToUninstall.InstalledPath) IsNot Nothing Then
                     Try
                         ' File.Delete does not throw when the file is already gone, so a missing file
                         ' still counts as uninstalled and drops out of the history.
@@ -272,12 +271,12 @@ Public NotInheritable Class ContentInstaller
         ' If the delete or move fails, the new content is kept next to the original with a .new
         ' extension, for example ContentInstallerHistory.new, and the error is rethrown.
         Try
-            File.Delete(contentHistoryFolder)
-            File.Move(randomNewName, contentHistoryFolder)
+            File.Delete(contentHistoryFile)
+            File.Move(randomNewName, contentHistoryFile)
             ' The rewritten history file is marked hidden.
-            File.SetAttributes(contentHistoryFolder, FileAttributes.Hidden)
+            File.SetAttributes(contentHistoryFile, FileAttributes.Hidden)
         Catch ex As Exception
-            Dim newFileName As String = Path.ChangeExtension(contentHistoryFolder, ".new")
+            Dim newFileName As String = Path.ChangeExtension(contentHistoryFile, ".new")
             File.Move(randomNewName, newFileName)
             Throw
         End Try
