@@ -162,7 +162,6 @@ Public NotInheritable Class ContentInstaller
                                 End If
                             End While
                         End If
-                        Exit Select
                     ' The text of the element that follows sets InstalledPath and commits the
                     ' current item. Text that appears before any attributed element is ignored.
                     Case XmlNodeType.Text
@@ -170,9 +169,6 @@ Public NotInheritable Class ContentInstaller
                             contentItem.InstalledPath = reader.Value
                             ContentsList.Add(contentItem)
                         End If
-                        Exit Select
-                    Case XmlNodeType.EndElement
-                        Exit Select
                 End Select
             End While
             reader.Close()

@@ -1,5 +1,3 @@
-Imports System.Runtime.CompilerServices
-
 Module Helpers
     ''' <summary>
     ''' Stays Nothing until assigned; shared by all code in this assembly.
